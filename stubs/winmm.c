@@ -2,10 +2,7 @@
  * mciSendStringA is a MIDI sequencer that reads Standard MIDI Files, works out their length from
  * the tempo events and runs the position with the clock; sndPlaySoundA reads PCM WAV headers and
  * plays each sound for its length. No sound reaches a device. Each call prints one line on stderr. */
-#include <stdio.h>
-#include <stdlib.h>
-#include <string.h>
-#include <time.h>
+#include "stubs.h"
 
 #define MCIERR_UNRECOGNIZED_KEYWORD 259
 #define MCIERR_UNRECOGNIZED_COMMAND 261
@@ -17,38 +14,10 @@
 #define SND_LOOP 8
 #define SND_NOSTOP 16
 
-static double now_ms(void)
-{
-    struct timespec t;
-    clock_gettime(CLOCK_MONOTONIC, &t);
-    return t.tv_sec * 1000.0 + t.tv_nsec / 1e6;
-}
-
-static unsigned char *read_file(const char *name, long *size)
-{
-    FILE *f = fopen(name, "rb");
-    unsigned char *data;
-    if (!f) return NULL;
-    fseek(f, 0, SEEK_END);
-    *size = ftell(f);
-    fseek(f, 0, SEEK_SET);
-    data = malloc(*size + 1);
-    if (fread(data, 1, *size, f) != (size_t)*size) { free(data); data = NULL; }
-    fclose(f);
-    return data;
-}
-
 static unsigned long be(const unsigned char *p, int n)
 {
     unsigned long v = 0;
     while (n--) v = v << 8 | *p++;
-    return v;
-}
-
-static unsigned long le(const unsigned char *p, int n)
-{
-    unsigned long v = 0;
-    while (n--) v = v << 8 | p[n];
     return v;
 }
 
@@ -218,20 +187,9 @@ int mciSendStringA(const char *command, char *ret, int retlen, int hwnd)
 /* Length in milliseconds of a PCM WAV image of size bytes, or -1 when it is none. */
 static long wav_length(const unsigned char *d, unsigned long size)
 {
-    const unsigned char *p = d + 12;
-    unsigned long byte_rate = 0;
-    if (size < 12 || memcmp(d, "RIFF", 4) || memcmp(d + 8, "WAVE", 4)) return -1;
-    while (p + 8 <= d + size) {
-        unsigned long len = le(p + 4, 4);
-        if (!memcmp(p, "fmt ", 4) && len >= 16) {
-            if (le(p + 8, 2) != 1) return -1;
-            byte_rate = le(p + 16, 4);
-        } else if (!memcmp(p, "data", 4) && byte_rate) {
-            return (long)(len * 1000.0 / byte_rate);
-        }
-        p += 8 + len + (len & 1);
-    }
-    return -1;
+    const unsigned char *fmt;
+    long len = wav_data(d, size, &fmt);
+    return len < 0 ? -1 : (long)(len * 1000.0 / le(fmt + 8, 4));
 }
 
 static double sound_ends;

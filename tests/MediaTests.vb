@@ -10,6 +10,7 @@ Public Class MediaTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Sound.LoescheMID()
         Sound.StopWAV()
+        Sound.DeInitMidasEngine()
     End Sub
 
     ''' <summary>A Standard MIDI File of 384 ticks at 96 a quarter and 500000 µs a quarter: 2000 ms.</summary>
@@ -31,6 +32,17 @@ Public Class MediaTests
             w.Write("data".ToCharArray()) : w.Write(Bytes) : w.Write(New Byte(Bytes - 1) {})
         End Using
         Return Datei
+    End Function
+
+    ''' <summary>A module that the engine knows by its XM signature.</summary>
+    Private Shared Function ModuleFile() As String
+        Dim Datei As String = Path.Combine(Path.GetTempPath(), "cMediaTest.xm")
+        File.WriteAllText(Datei, "Extended Module: cMedia test" & Space(60))
+        Return Datei
+    End Function
+
+    Private Function Field(ByVal Name As String) As Object
+        Return GetType(Media).GetField(Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Sound)
     End Function
 
     Private Shared Function CallDeclare(ByVal Name As String, ByVal Args() As Object) As Object
@@ -119,6 +131,61 @@ Public Class MediaTests
         Assert.True(SoundPlays(Kurz))
         Sound.StopWAV()
         Assert.False(SoundPlays(Kurz))
+    End Sub
+
+    <Fact>
+    Public Sub InitMidasEngine_starts_the_engine_and_DeInitMidasEngine_shuts_it_down()
+        Sound.InitMidasEngine()
+        Assert.Equal(-1, Field("ER"))
+        Sound.DeInitMidasEngine()
+        Assert.Equal(-1, Field("ER"))
+    End Sub
+
+    <Fact>
+    Public Sub LoadMidasModul_plays_a_module_and_FreeMidasModul_stops_and_frees_it()
+        Sound.InitMidasEngine()
+        Sound.LoadMidasModul(ModuleFile(), 48, True)
+        Assert.NotEqual(0, Field("Module_Renamed"))
+        Assert.NotEqual(0, Field("PlayHandle"))
+        Assert.Equal(-1, Field("ER"))
+        Sound.FreeMidasModul()
+        Assert.Equal(-1, Field("ER"))
+    End Sub
+
+    <Fact>
+    Public Sub A_MIDAS_wave_plays_in_its_slot_changes_while_it_plays_stops_and_is_freed()
+        Sound.InitMidasEngine()
+        Sound.LoadMidasWave(8, WaveFile("cMediaShort.wav", 300), True)
+        Assert.NotEqual(0, Field("Wave_Renamed")(8))
+        Sound.PlayMidasWave(8, 7, 22050, -64, 64)
+        Assert.NotEqual(0, Field("Wave_Handle")(8))
+        Sound.VolumeMidasWave(8, 32)
+        Assert.Equal(-1, Field("ER"))
+        Sound.FadeMidasWave(8, 64)
+        Assert.Equal(-1, Field("ER"))
+        Sound.FrequenzMidasWave(8, 11025)
+        Assert.Equal(-1, Field("ER"))
+        Sound.StoppMidasWave(8)
+        Assert.Equal(-1, Field("ER"))
+        Sound.VolumeMidasWave(8, 32)
+        Assert.Equal(0, Field("ER"))
+        Sound.FreeMidasWave(8)
+        Assert.Equal(-1, Field("ER"))
+    End Sub
+
+    <Fact>
+    Public Sub Missing_MIDAS_files_load_nothing_and_a_slot_above_8_is_out_of_range()
+        Dim Fehlt As String = Path.Combine(Path.GetTempPath(), "cMediaMissing.xm")
+        Sound.InitMidasEngine()
+        Sound.LoadMidasModul(Fehlt, 48, True)
+        Assert.Equal(0, Field("PlayHandle"))
+        Assert.Equal(0, Field("ER"))
+        Sound.LoadMidasWave(0, Fehlt, False)
+        Sound.PlayMidasWave(0, 0, 22050, 0, 64)
+        Assert.Equal(0, Field("Wave_Handle")(0))
+        Sound.VolumeMidasWave(9, 64)
+        Assert.Throws(Of IndexOutOfRangeException)(Sub() Sound.FadeMidasWave(9, 0))
+        Assert.Throws(Of IndexOutOfRangeException)(Sub() Sound.FrequenzMidasWave(9, 22050))
     End Sub
 
 End Class
