@@ -205,7 +205,7 @@ int sndPlaySoundA(const char *name, int flags)
         if (flags & SND_MEMORY) {
             const unsigned char *d = (const unsigned char *)name;
             if (name && !strncmp(name, "RIFF", 4)) length = wav_length(d, le(d + 4, 4) + 8);
-        } else if (name) {
+        } else {
             unsigned char *data = read_file(name, &size);
             if (data) length = wav_length(data, size);
             free(data);
