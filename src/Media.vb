@@ -257,7 +257,7 @@ Public Class Media
     Private Declare Function MIDASsetOption Lib "midas11.dll" Alias "_MIDASsetOption@8" (ByVal soption As Integer, ByVal value As Integer) As Boolean
     Private Declare Function MIDASgetOption Lib "midas11.dll" Alias "_MIDASgetOption@4" (ByVal soption As Integer) As Integer
     Private Declare Function MIDASclose Lib "midas11.dll" Alias "_MIDASclose@0" () As Boolean
-    Private Declare Function MIDASsuspend Lib "midas11.dll" Alias "_MIDASclose@0" () As Boolean
+    Private Declare Function MIDASsuspend Lib "midas11.dll" Alias "_MIDASsuspend@0" () As Boolean
     Private Declare Function MIDASresume Lib "midas11.dll" Alias "_MIDASresume@0" () As Boolean
     Private Declare Function MIDASopenChannels Lib "midas11.dll" Alias "_MIDASopenChannels@4" (ByVal numChannels As Integer) As Boolean
     Private Declare Function MIDAScloseChannels Lib "midas11.dll" Alias "_MIDAScloseChannels@0" () As Boolean
