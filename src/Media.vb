@@ -176,14 +176,14 @@ Public Class Media
     Dim PMIDASecho As MIDASecho
     Dim PMIDASechoSet As MIDASechoSet
     Dim ER As Integer
-    Dim Module_Renamed As Integer
+    Dim ModuleHandle As Integer
     Dim PlayHandle As Integer
     ''' <summary>
     ''' Index 0 to 8 gives nine slots, but Nummer is a Byte, so 9 to 255 raises
-    ''' IndexOutOfRangeException. Wave_Renamed keeps the loaded sample for FreeMidasWave, and
+    ''' IndexOutOfRangeException. Wave_Sample keeps the loaded sample for FreeMidasWave, and
     ''' Wave_Handle keeps the playing instance for stop, volume, panning and rate.
     ''' </summary>
-    Dim Wave_Renamed(8) As Integer
+    Dim Wave_Sample(8) As Integer
     Dim Wave_Handle(8) As Integer
     Dim MIDIBuffer As String
     Dim F As Integer
@@ -271,10 +271,10 @@ Public Class Media
     Private Declare Function MIDASallocateChannel Lib "midas11.dll" Alias "_MIDASallocateChannel@0" () As Integer
     Private Declare Function MIDASfreeChannel Lib "midas11.dll" Alias "_MIDASfreeChannel@4" (ByVal channel As Integer) As Boolean
     Private Declare Function MIDASloadModule Lib "midas11.dll" Alias "_MIDASloadModule@4" (ByVal fileName As String) As Integer
-    Private Declare Function MIDASplayModule Lib "midas11.dll" Alias "_MIDASplayModule@8" (ByVal module_Renamed As Integer, ByVal loopSong As Boolean) As Integer
-    Private Declare Function MIDASplayModuleSection Lib "midas11.dll" Alias "_MIDASplayModuleSection@20" (ByVal module_Renamed As Integer, ByVal startPos As Integer, ByVal endPos As Integer, ByVal restartPos As Integer, ByVal loopSong As Boolean) As Integer
+    Private Declare Function MIDASplayModule Lib "midas11.dll" Alias "_MIDASplayModule@8" (ByVal [module] As Integer, ByVal loopSong As Boolean) As Integer
+    Private Declare Function MIDASplayModuleSection Lib "midas11.dll" Alias "_MIDASplayModuleSection@20" (ByVal [module] As Integer, ByVal startPos As Integer, ByVal endPos As Integer, ByVal restartPos As Integer, ByVal loopSong As Boolean) As Integer
     Private Declare Function MIDASstopModule Lib "midas11.dll" Alias "_MIDASstopModule@4" (ByVal playHandle As Integer) As Boolean
-    Private Declare Function MIDASfreeModule Lib "midas11.dll" Alias "_MIDASfreeModule@4" (ByVal module_Renamed As Integer) As Boolean
+    Private Declare Function MIDASfreeModule Lib "midas11.dll" Alias "_MIDASfreeModule@4" (ByVal [module] As Integer) As Boolean
     ''' <summary>
     ''' ByRef passes the structure by address so the engine can fill it in. Its field order and
     ''' sizes must match the native layout.
@@ -282,17 +282,17 @@ Public Class Media
     Private Declare Function MIDASgetPlayStatus Lib "midas11.dll" Alias "_MIDASgetPlayStatus@8" (ByVal playHandle As Integer, ByRef status As MIDASplayStatus) As Boolean
     Private Declare Function MIDASsetPosition Lib "midas11.dll" Alias "_MIDASsetPosition@8" (ByVal playHandle As Integer, ByVal newPosition As Integer) As Boolean
     Private Declare Function MIDASsetMusicVolume Lib "midas11.dll" Alias "_MIDASsetMusicVolume@8" (ByVal playHandle As Integer, ByVal volume As Integer) As Boolean
-    Private Declare Function MIDASgetModuleInfo Lib "midas11.dll" Alias "_MIDASgetModuleInfo@8" (ByVal module_Renamed As Integer, ByRef info As MIDASmoduleInfo) As Boolean
-    Private Declare Function MIDASgetInstrumentInfo Lib "midas11.dll" Alias "_MIDASgetInstrumentInfo@12" (ByVal module_Renamed As Integer, ByVal instNum As Integer, ByRef info As MIDASinstrumentInfo) As Boolean
+    Private Declare Function MIDASgetModuleInfo Lib "midas11.dll" Alias "_MIDASgetModuleInfo@8" (ByVal [module] As Integer, ByRef info As MIDASmoduleInfo) As Boolean
+    Private Declare Function MIDASgetInstrumentInfo Lib "midas11.dll" Alias "_MIDASgetInstrumentInfo@12" (ByVal [module] As Integer, ByVal instNum As Integer, ByRef info As MIDASinstrumentInfo) As Boolean
     Private Declare Function MIDASfadeMusicChannel Lib "midas11.dll" Alias "_MIDASfadeMusicChannel@12" (ByVal playHandle As Integer, ByVal channel As Integer, ByVal fade As Integer) As Boolean
     Private Declare Function MIDASloadRawSample Lib "midas11.dll" Alias "_MIDASloadRawSample@12" (ByVal fileName As String, ByRef sampleType As Integer, ByRef loopSample As Integer) As Integer
     Private Declare Function MIDASloadWaveSample Lib "midas11.dll" Alias "_MIDASloadWaveSample@8" (ByVal fileName As String, ByVal loopSample As Integer) As Integer
     Private Declare Function MIDASfreeSample Lib "midas11.dll" Alias "_MIDASfreeSample@4" (ByVal sample As Integer) As Boolean
     Private Declare Function MIDASallocAutoEffectChannels Lib "midas11.dll" Alias "_MIDASallocAutoEffectChannels@4" (ByVal numChannels As Integer) As Boolean
     Private Declare Function MIDASfreeAutoEffectChannels Lib "midas11.dll" Alias "_MIDASfreeAutoEffectChannels@0" () As Boolean
-    Private Declare Function MIDASplaySample Lib "midas11.dll" Alias "_MIDASplaySample@24" (ByVal sample As Integer, ByVal channel As Integer, ByVal priority As Integer, ByVal rate_Renamed As Integer, ByVal volume As Integer, ByVal panning As Integer) As Integer
+    Private Declare Function MIDASplaySample Lib "midas11.dll" Alias "_MIDASplaySample@24" (ByVal sample As Integer, ByVal channel As Integer, ByVal priority As Integer, ByVal rate As Integer, ByVal volume As Integer, ByVal panning As Integer) As Integer
     Private Declare Function MIDASstopSample Lib "midas11.dll" Alias "_MIDASstopSample@4" (ByVal sample As Integer) As Boolean
-    Private Declare Function MIDASsetSampleRate Lib "midas11.dll" Alias "_MIDASsetSampleRate@8" (ByVal sample As Integer, ByVal rate_Renamed As Integer) As Boolean
+    Private Declare Function MIDASsetSampleRate Lib "midas11.dll" Alias "_MIDASsetSampleRate@8" (ByVal sample As Integer, ByVal rate As Integer) As Boolean
     Private Declare Function MIDASsetSampleVolume Lib "midas11.dll" Alias "_MIDASsetSampleVolume@8" (ByVal sample As Integer, ByVal volume As Integer) As Boolean
     Private Declare Function MIDASsetSamplePanning Lib "midas11.dll" Alias "_MIDASsetSamplePanning@8" (ByVal sample As Integer, ByVal panning As Integer) As Boolean
     Private Declare Function MIDASsetSamplePriority Lib "midas11.dll" Alias "_MIDASsetSamplePriority@8" (ByVal sample As Integer, ByVal priority As Integer) As Boolean
@@ -303,7 +303,7 @@ Public Class Media
     Private Declare Function MIDASplayStreamPolling Lib "midas11.dll" Alias "_MIDASplayStreamPolling@12" (ByVal sampleType As Integer, ByVal sampleRate As Integer, ByVal bufferLength As Integer) As Integer
     Private Declare Function MIDASfeedStreamData Lib "midas11.dll" Alias "_MIDASfeedStreamData@16" (ByVal stream As Integer, ByVal data As Integer, ByVal numBytes As Integer, ByVal feedAll As Boolean) As Integer
     Private Declare Function MIDASremoveEchoEffect Lib "midas11.dll" Alias "_MIDASremoveEchoEffect@4" (ByRef echoHandle As Integer) As Boolean
-    Private Declare Function MIDASsetStreamRate Lib "midas11.dll" Alias "_MIDASsetStreamRate@8" (ByVal stream As Integer, ByVal rate_Renamed As Integer) As Boolean
+    Private Declare Function MIDASsetStreamRate Lib "midas11.dll" Alias "_MIDASsetStreamRate@8" (ByVal stream As Integer, ByVal rate As Integer) As Boolean
     Private Declare Function MIDASsetStreamVolume Lib "midas11.dll" Alias "_MIDASsetStreamVolume@8" (ByVal stream As Integer, ByVal volume As Integer) As Boolean
     Private Declare Function MIDASsetStreamPanning Lib "midas11.dll" Alias "_MIDASsetStreamPanning@8" (ByVal stream As Integer, ByVal panning As Integer) As Boolean
     Private Declare Function MIDASgetStreamBytesBuffered Lib "midas11.dll" Alias "_MIDASgetStreamBytesBuffered@4" (ByVal stream As Integer) As Boolean
@@ -339,11 +339,11 @@ Public Class Media
 
     Sub LoadMidasModul(ByVal DateiName As String, ByVal Volume As Byte, ByVal Loops As Boolean)
         On Error Resume Next
-        ' One module slot: loading again overwrites Module_Renamed and PlayHandle, and the earlier
+        ' One module slot: loading again overwrites ModuleHandle and PlayHandle, and the earlier
         ' module can no longer be stopped or freed here. The module starts playing as soon as it
         ' is loaded.
-        Module_Renamed = MIDASloadModule(DateiName)
-        PlayHandle = MIDASplayModule(Module_Renamed, Loops)
+        ModuleHandle = MIDASloadModule(DateiName)
+        PlayHandle = MIDASplayModule(ModuleHandle, Loops)
         ER = MIDASsetMusicVolume(PlayHandle, Volume)
     End Sub
 
@@ -351,13 +351,13 @@ Public Class Media
         On Error Resume Next
         ' Playback is stopped before the module data it reads from is freed.
         ER = MIDASstopModule(PlayHandle)
-        ER = MIDASfreeModule(Module_Renamed)
+        ER = MIDASfreeModule(ModuleHandle)
     End Sub
 
     Sub LoadMidasWave(ByVal Nummer As Byte, ByVal DateiName As String, ByVal Loops As Boolean)
         On Error Resume Next
         ' Loops converts to -1 for True and 0 for False when passed as the Integer loopSample.
-        Wave_Renamed(Nummer) = MIDASloadWaveSample(DateiName, Loops)
+        Wave_Sample(Nummer) = MIDASloadWaveSample(DateiName, Loops)
     End Sub
 
     ''' <summary>
@@ -369,7 +369,7 @@ Public Class Media
         ' VolumeMidasWave, FadeMidasWave or FrequenzMidasWave. Replaying the same Nummer
         ' overwrites the earlier handle, and that instance can no longer be reached through this
         ' class.
-        Wave_Handle(Nummer) = MIDASplaySample(Wave_Renamed(Nummer), Kanal, MIDAS_POSITION_DEFAULT, Frequenz, Volume, Fade)
+        Wave_Handle(Nummer) = MIDASplaySample(Wave_Sample(Nummer), Kanal, MIDAS_POSITION_DEFAULT, Frequenz, Volume, Fade)
     End Sub
 
     Sub StoppMidasWave(ByVal Nummer As Byte)
@@ -379,7 +379,7 @@ Public Class Media
 
     Sub FreeMidasWave(ByVal Nummer As Byte)
         On Error Resume Next
-        ER = MIDASfreeSample(Wave_Renamed(Nummer))
+        ER = MIDASfreeSample(Wave_Sample(Nummer))
     End Sub
 
     Sub VolumeMidasWave(ByVal Nummer As Byte, ByVal Volume As Byte)
