@@ -196,12 +196,12 @@ Public Class Media
         ' mciSendString writes into this buffer and is told it holds 40 characters, so it must
         ' stay at least 40 long. Val reads the leading digits, e.g. "61250" gives 61250 ms.
         MIDIBuffer = "                                        "
-        Dim temp1, temp2 As Integer
+        Dim Position, Laenge As Integer
         F = mciSendString("status MBuffer position", MIDIBuffer, 40, 0)
-        temp1 = Val(MIDIBuffer)
+        Position = Val(MIDIBuffer)
         F = mciSendString("status MBuffer length", MIDIBuffer, 40, 0)
-        temp2 = Val(MIDIBuffer)
-        If temp1 = temp2 Then
+        Laenge = Val(MIDIBuffer)
+        If Position = Laenge Then
             StatusMID = False
         Else
             StatusMID = True
